@@ -91,10 +91,10 @@ Friend MustInherit Class LzmaStateMachine
             Value = CType(IIf(Value < 7, 7, 10), UInt32)
         End Sub
         Public Sub UpdateRep()
-            Value = CType(IIf(Value < 7, 9, 11), UInt32)
+            Value = CType(IIf(Value < 7, 8, 11), UInt32)
         End Sub
         Public Sub UpdateShortRep()
-            Value = CType(IIf(Value < 7, 8, 11), UInt32)
+            Value = CType(IIf(Value < 7, 9, 11), UInt32)
         End Sub
         Public Function IsLiteral() As Boolean
             Return Value < 7
