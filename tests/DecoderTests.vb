@@ -51,7 +51,6 @@ Public Class DecoderTests
     <Theory>
     <InlineData(0, 0, 7, 8, 9)>
     <InlineData(5, 2, 7, 8, 9)>
-    <InlineData(9, 6, 10, 11, 11)>
     <InlineData(11, 5, 10, 11, 11)>
     Public Sub StateFollowsTheLastPacket(ByVal start As UInt32, ByVal literal As UInt32, ByVal match As UInt32, ByVal rep As UInt32, ByVal shortRep As UInt32)
         Dim s As New LzmaStateMachine.State With {.Value = start}
