@@ -37,9 +37,9 @@ Public Class DecoderTests
     <Fact>
     Public Sub ByteDecoderSplitsOnTheBound()
         Dim isMatch As UInt32
-        StartAfterIsMatch({0, 0, 0, 0, 0, 0}, isMatch)
+        StartAfterIsMatch({0, 0, 0, 0, 0}, isMatch)
         Assert.Equal(0UI, isMatch)
-        StartAfterIsMatch({0, &HFF, &HFF, &HFF, &HFF, 0}, isMatch)
+        StartAfterIsMatch({0, &HFF, &HFF, &HFF, &HFF}, isMatch)
         Assert.Equal(1UI, isMatch)
     End Sub
 
