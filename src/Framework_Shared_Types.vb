@@ -9,7 +9,7 @@ Friend Structure BitTreeDecoder
 
     Public Sub Init()
         ' Node 0 is never reached, so only nodes 1 to 2^n-1 are reset.
-        For I As UInt32 = 1 To (CUInt(1) << m_NumBitLevels) - 1
+        For I As UInt32 = 1 To (1UI << m_NumBitLevels) - 1
             m_Decoders(CInt(I)).Init()
         Next I
     End Sub
@@ -37,7 +37,7 @@ Friend Structure BitTreeDecoder
         Next bitIndex
         ' After n bits, m carries a leading 1 bit. For example, with n=3 and bits 1,0,1, m goes
         ' 1→3→6→13, and 13-8 gives 5.
-        Return m - (CUInt(1) << m_NumBitLevels)
+        Return m - (1UI << m_NumBitLevels)
     End Function
 
     Public Function DecodeReverse(ByVal rangeDecoder As RangeCoder.Decoder) As UInt32
@@ -69,7 +69,7 @@ Friend MustInherit Class LzmaStateMachine
         If (len < kNumLenToPosStates) Then
             Return len
         End If
-        Return CUInt(kNumLenToPosStates - 1)
+        Return kNumLenToPosStates - 1UI
     End Function
 
 #Region "State"
